@@ -96,14 +96,15 @@ Namespace SAPFEWSELib
                 lines.Add(If(control Is Focus, "> ", "  ") & control.Id)
                 lines.AddRange(control.Picture())
             Next
+            Dim text = String.Join(vbLf, lines)
             Using font As New Font(FontFamily.GenericMonospace, 12, GraphicsUnit.Pixel)
                 Dim size As SizeF
                 Using probe As New Bitmap(1, 1), g = Graphics.FromImage(probe)
-                    size = g.MeasureString(String.Join(vbLf, lines), font)
+                    size = g.MeasureString(text, font)
                 End Using
                 Using image As New Bitmap(CInt(size.Width) + 20, CInt(size.Height) + 20), g = Graphics.FromImage(image), png As New IO.MemoryStream()
                     g.Clear(Color.White)
-                    g.DrawString(String.Join(vbLf, lines), font, Brushes.Black, 10, 10)
+                    g.DrawString(text, font, Brushes.Black, 10, 10)
                     image.Save(png, Imaging.ImageFormat.Png)
                     Return png.ToArray()
                 End Using
@@ -130,6 +131,23 @@ Namespace SAPFEWSELib
         ''' <summary>A cell WIDTH characters wide: its text, cut to fit, then the column border.</summary>
         Protected Shared Function Cell(Text As String, Width As Integer) As String
             Return Left(Text, Width - 1).PadRight(Width - 1) & "|"
+        End Function
+
+        ''' <summary>The columns of the line that follows the control's line.</summary>
+        Protected Shared Function ReadColumns(Block As List(Of String)) As List(Of GuiTableColumn)
+            Return Block(1).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(spec) New GuiTableColumn(spec)).ToList()
+        End Function
+
+        ''' <summary>The frozen columns, then the others in turn while they fit in the room left.</summary>
+        Protected Shared Function Fitting(Frozen As IEnumerable(Of GuiTableColumn), Others As IEnumerable(Of GuiTableColumn), Room As Integer) As List(Of GuiTableColumn)
+            Dim shown = Frozen.ToList()
+            Dim used = shown.Sum(Function(c) c.Width)
+            For Each column In Others
+                used += column.Width
+                If used > Room Then Exit For
+                shown.Add(column)
+            Next
+            Return shown
         End Function
 
         ''' <summary>The data rows that follow the columns line, one cell a column.</summary>
@@ -210,7 +228,7 @@ Namespace SAPFEWSELib
         Friend Sub New(Window As GuiMainWindow, Id As String, Width As Integer, PageRows As Integer, Block As List(Of String))
             MyBase.New(Window, Id, 80)
             CharWidth = Width
-            Columns = Block(1).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(spec) New GuiTableColumn(spec)).ToList()
+            Columns = ReadColumns(Block)
             rows = ReadRows(Block, Columns.Count)
             VerticalScrollbar = New GuiScrollbar(rows.Count - 1) With {.PageSize = PageRows}
             HorizontalScrollbar = New GuiScrollbar(Columns.Where(Function(c) Not c.Fixed).Count() - 1)
@@ -226,14 +244,7 @@ Namespace SAPFEWSELib
         ''' CharWidth beside the 13 characters of row header.
         ''' </summary>
         Private Function VisibleColumns() As List(Of GuiTableColumn)
-            Dim shown = Columns.Where(Function(c) c.Fixed).ToList()
-            Dim used = 13 + shown.Sum(Function(c) c.Width)
-            For Each column In Columns.Where(Function(c) Not c.Fixed).Skip(HorizontalScrollbar.Position)
-                used += column.Width
-                If used > CharWidth Then Exit For
-                shown.Add(column)
-            Next
-            Return shown
+            Return Fitting(Columns.Where(Function(c) c.Fixed), Columns.Where(Function(c) Not c.Fixed).Skip(HorizontalScrollbar.Position), CharWidth - 13)
         End Function
 
         Friend Overrides Function Picture() As List(Of String)
@@ -255,11 +266,11 @@ Namespace SAPFEWSELib
         Inherits GuiControl
 
         ''' <summary>The column names in display order, frozen ones first.</summary>
-        Public ReadOnly ColumnOrder As New List(Of String)
+        Public ReadOnly ColumnOrder As List(Of String)
         Public ReadOnly FrozenColumnCount As Integer
         Public ReadOnly VisibleRowCount As Integer
         Private ReadOnly width As Integer
-        Private ReadOnly widths As New List(Of Integer)
+        Private ReadOnly columns As List(Of GuiTableColumn)
         Private ReadOnly rows As List(Of String())
         Private firstRow As Integer
         Private firstColumn As Integer
@@ -270,12 +281,9 @@ Namespace SAPFEWSELib
             VisibleRowCount = PageRows
             FrozenColumnCount = Frozen
             firstColumn = Frozen
-            For Each spec In Block(1).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-                Dim column As New GuiTableColumn(spec)
-                ColumnOrder.Add(column.Title)
-                widths.Add(column.Width)
-            Next
-            rows = ReadRows(Block, ColumnOrder.Count)
+            columns = ReadColumns(Block)
+            ColumnOrder = columns.Select(Function(c) c.Title).ToList()
+            rows = ReadRows(Block, columns.Count)
         End Sub
 
         Public ReadOnly Property RowCount As Integer
@@ -304,29 +312,22 @@ Namespace SAPFEWSELib
             If Row >= firstRow + VisibleRowCount Then firstRow = Row - VisibleRowCount + 1
             If index >= FrozenColumnCount Then
                 If index < firstColumn Then firstColumn = index
-                Do While firstColumn < index AndAlso Not VisibleColumns().Contains(index)
+                Do While firstColumn < index AndAlso Not VisibleColumns().Contains(columns(index))
                     firstColumn += 1
                 Loop
             End If
         End Sub
 
         ''' <summary>The frozen columns, then the others from the first one shown while they fit.</summary>
-        Private Function VisibleColumns() As List(Of Integer)
-            Dim shown = Enumerable.Range(0, FrozenColumnCount).ToList()
-            Dim used = shown.Sum(Function(i) widths(i))
-            For i = firstColumn To ColumnOrder.Count - 1
-                used += widths(i)
-                If used > width Then Exit For
-                shown.Add(i)
-            Next
-            Return shown
+        Private Function VisibleColumns() As List(Of GuiTableColumn)
+            Return Fitting(columns.Take(FrozenColumnCount), columns.Skip(firstColumn), width)
         End Function
 
         Friend Overrides Function Picture() As List(Of String)
             Dim shown = VisibleColumns()
-            Dim lines As New List(Of String) From {String.Concat(shown.Select(Function(i) Cell(ColumnOrder(i), widths(i))))}
+            Dim lines As New List(Of String) From {String.Concat(shown.Select(Function(c) Cell(c.Title, c.Width)))}
             For Each cells In rows.Skip(firstRow).Take(VisibleRowCount)
-                lines.Add(String.Concat(shown.Select(Function(i) Cell(cells(i), widths(i)))))
+                lines.Add(String.Concat(shown.Select(Function(c) Cell(cells(columns.IndexOf(c)), c.Width))))
             Next
             Return lines
         End Function
