@@ -179,6 +179,7 @@ Public Class SAPGUIControl
             ' columns. Example: CharWidth 100, no fixed columns, widths 30,40,50,20 gives
             ' 13+30+40+50=133, so sHPosition is {0,2}. The next pass, 13+50+20, reaches the last
             ' column and ends the loop.
+            ' A page's first column stays on it even when it alone is wider than CharWidth.
             Do While bln_ScrollH = True
                 i_line_w = 0
                 i_line_w = i_line_w + 13                                        '行頭の所定の幅を加算
@@ -191,7 +192,7 @@ Public Class SAPGUIControl
                 '表示幅を超える列位置を取得
                 For Row_Index = i_last_col_pos To ColsArray.count - 1
                     i_line_w = i_line_w + ColsArray(Row_Index).width
-                    If i_line_w >= Table_charwdth Then
+                    If i_line_w >= Table_charwdth And Row_Index > i_last_col_pos Then
                         i_last_col_pos = Row_Index
                         ReDim Preserve sHPosition(UBound(sHPosition) + 1)       '配列（１次）サイズ変更
                         sHPosition(UBound(sHPosition)) = Row_Index - counter     '固定列数を差し引いてから値を格納

@@ -138,13 +138,16 @@ Namespace SAPFEWSELib
             Return Block(1).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(spec) New GuiTableColumn(spec)).ToList()
         End Function
 
-        ''' <summary>The frozen columns, then the others in turn while they fit in the room left.</summary>
+        ''' <summary>
+        ''' The frozen columns, then the others in turn while they fit in the room left. The first
+        ''' of the others shows even when it alone is wider than that room.
+        ''' </summary>
         Protected Shared Function Fitting(Frozen As IEnumerable(Of GuiTableColumn), Others As IEnumerable(Of GuiTableColumn), Room As Integer) As List(Of GuiTableColumn)
             Dim shown = Frozen.ToList()
             Dim used = shown.Sum(Function(c) c.Width)
             For Each column In Others
                 used += column.Width
-                If used > Room Then Exit For
+                If used > Room AndAlso shown.Count > Frozen.Count() Then Exit For
                 shown.Add(column)
             Next
             Return shown

@@ -33,6 +33,12 @@ Public Class ScrollCaptureTests
         Assert.True(control.ScrollCapture("wnd[0]/usr/tblT", IO.Path.Combine(folder, "out"), "t"))
         Assert.Equal("t_V001H001.png\t_V001H002.png\t_V002H001.png\t_V002H002.png\t_V003H001.png\t_V003H002.png", control.ImageFileName)
         AssertPngsSaved(control.ImageFileName)
+
+        ' B alone passes 100 (13 + 10 + 90), so it is a page of its own and C the next one.
+        OpenScreen("table wnd[0]/usr/tblW 100 7" & vbLf & "FIX:10* A:30 B:90 C:30")
+        Dim capture = Threading.Tasks.Task.Run(Function() control.ScrollCapture("wnd[0]/usr/tblW", IO.Path.Combine(folder, "out"), "w"))
+        Assert.True(capture.Wait(10000) AndAlso capture.Result)
+        Assert.Equal("w_V001H001.png\w_V001H002.png\w_V001H003.png", control.ImageFileName)
     End Sub
 
     <Fact>
