@@ -417,6 +417,9 @@ OutArea:
         Catch ex As Exception
             ErrMessage = Err.Description
             Result = False
+        Finally
+            ' ADODB stream state 1: open. The stream is closed after a failed save too.
+            If objStream IsNot Nothing AndAlso objStream.State = 1 Then objStream.Close
         End Try
         Return Result
     End Function

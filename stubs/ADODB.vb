@@ -11,6 +11,18 @@ Namespace ADODB
             buffer = New IO.MemoryStream()
         End Sub
 
+        ''' <summary>1 while open, 0 when closed.</summary>
+        Public ReadOnly Property State As Integer
+            Get
+                Return If(buffer Is Nothing, 0, 1)
+            End Get
+        End Property
+
+        Public Sub Close()
+            buffer.Dispose()
+            buffer = Nothing
+        End Sub
+
         Public Sub Write(Data As Byte())
             buffer.Write(Data, 0, Data.Length)
         End Sub
