@@ -144,10 +144,11 @@ Namespace SAPFEWSELib
         ''' </summary>
         Protected Shared Function Fitting(Frozen As IEnumerable(Of GuiTableColumn), Others As IEnumerable(Of GuiTableColumn), Room As Integer) As List(Of GuiTableColumn)
             Dim shown = Frozen.ToList()
+            Dim frozenCount = shown.Count
             Dim used = shown.Sum(Function(c) c.Width)
             For Each column In Others
                 used += column.Width
-                If used > Room AndAlso shown.Count > Frozen.Count() Then Exit For
+                If used > Room AndAlso shown.Count > frozenCount Then Exit For
                 shown.Add(column)
             Next
             Return shown
