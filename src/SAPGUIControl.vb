@@ -224,7 +224,7 @@ Public Class SAPGUIControl
                     ' digits, e.g. "inv_V002H003.png".
                     ImagePartName = SaveFileName & "_V" & Format(SaveNameCounterV, "000") & "H" & Format(SaveNameCounterH, "000") & ".png"
                     '一枚ごとのキャプチャー
-                    If Me.CaptureGuiWinodw(Win_ID, SaveFilePath, ImagePartName) = True Then
+                    If Me.CaptureGuiWindow(Win_ID, SaveFilePath, ImagePartName) = True Then
                         If ImageFileName = "" Then
                             ImageFileName = ImagePartName
                         Else
@@ -356,7 +356,7 @@ OutArea:
 
                     '一枚ごとのキャプチャー
                     ImagePartName = SaveFileName & "_V" & Format(SaveNameCounterV, "000") & "H" & Format(SaveNameCounterH, "000") & ".png"
-                    If Me.CaptureGuiWinodw(Win_ID, SaveFilePath, ImagePartName) = True Then
+                    If Me.CaptureGuiWindow(Win_ID, SaveFilePath, ImagePartName) = True Then
                         If ImageFileName = "" Then
                             ImageFileName = ImagePartName
                         Else
@@ -396,7 +396,7 @@ OutArea:
         Return bln_result
     End Function
 
-    Private Function CaptureGuiWinodw(ByVal Window_ID As String, ByVal FilePath As String, ByVal FileName As String) As Boolean
+    Private Function CaptureGuiWindow(ByVal Window_ID As String, ByVal FilePath As String, ByVal FileName As String) As Boolean
         Dim Result As Boolean = True
         Dim objStream As Object
         Dim Img_data As Object
