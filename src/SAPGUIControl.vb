@@ -402,9 +402,7 @@ OutArea:
         Dim Img_data As Object
         Try
             ' Create stream object
-            objStream = CreateObject( _
-                    "ADODB.Stream" _
-                )
+            objStream = CreateObject("ADODB.Stream")
             'Create GUI hard copy
             Img_data = Me.session.findById(Window_ID).HardCopyToMemory(2)
             ' ADODB binary stream type.
