@@ -105,7 +105,7 @@ Public Class SAPGUIControl
 
         Dim ColsArray As Object                 'テーブルの列要素アレイ
         Dim Col_Index As Object                 'ColsArrayのカウンタ
-        Dim Row_Index As Object                 'ColsArrayのカウンタ
+        Dim ScanCol_Index As Object             'ColsArrayのカウンタ
         Dim ImagePartName As String             'イメージファイル名
         Dim SaveNameCounterH As Integer         '横スクロールキャプチャー回数(保存されるイメージファイルの上位桁)
         Dim SaveNameCounterV As Integer         '縦スクロールキャプチャー回数(保存されるイメージファイルの下位桁)
@@ -113,7 +113,7 @@ Public Class SAPGUIControl
         Dim Table_pagesize As Integer           'テーブルの１ページに収まる行数
         Dim Table_maxsize As String             'テーブルの最大スクロール範囲(行数)
         Dim Table_charwdth As Integer           'テーブルの１キャラクタUnit
-        Dim i_frzColsCount As Integer           '最後の固定列のインデックス
+        Dim i_lastFrzCol As Integer             '最後の固定列のインデックス
         Dim i_frzCols_w As Integer              '固定列幅
 
         Dim i_line_w As Integer                 '現在表示されている行内の列幅累計
@@ -140,7 +140,7 @@ Public Class SAPGUIControl
         SaveNameCounterH = 1                                    '保存名の上位桁を初期化
         bln_ScrollV = True                                      '縦スクロール動作を行なうことを初期化
         bln_ScrollH = True                                      '横スクロール位置の計算を行なうことを初期化
-        i_frzColsCount = -1                                     '最後の固定列のインデックスを初期化
+        i_lastFrzCol = -1                                       '最後の固定列のインデックスを初期化
         counter = 0                                             '固定列数を初期化
         i_frzCols_w = 0                                         '固定列幅を初期化
         i_last_col_pos = 0                                      '横スクロールの起点となる列位置を初期化
@@ -159,10 +159,10 @@ Public Class SAPGUIControl
             '先頭から続く固定列の数と固定列の幅の総和を取得
             For Col_Index = 0 To ColsArray.count - 1
                 ' Only the leading run of fixed columns counts. The loop stops at the first
-                ' unfixed column. With none, i_frzColsCount stays -1, so scanning starts at column
+                ' unfixed column. With none, i_lastFrzCol stays -1, so scanning starts at column
                 ' 0.
                 If ColsArray(Col_Index).fixed = True Then
-                    i_frzColsCount = Col_Index
+                    i_lastFrzCol = Col_Index
                     counter = counter + 1
                     i_frzCols_w = i_frzCols_w + ColsArray(Col_Index).width
                 Else
@@ -186,21 +186,21 @@ Public Class SAPGUIControl
                 If counter <> 0 Then i_line_w = i_line_w + i_frzCols_w          '固定列がある -> その幅を行幅に加算
 
                 If i_last_col_pos = 0 Then
-                    i_last_col_pos = i_frzColsCount + 1
+                    i_last_col_pos = i_lastFrzCol + 1
                 End If
 
                 '表示幅を超える列位置を取得
-                For Row_Index = i_last_col_pos To ColsArray.count - 1
-                    i_line_w = i_line_w + ColsArray(Row_Index).width
-                    If i_line_w >= Table_charwdth And Row_Index > i_last_col_pos Then
-                        i_last_col_pos = Row_Index
+                For ScanCol_Index = i_last_col_pos To ColsArray.count - 1
+                    i_line_w = i_line_w + ColsArray(ScanCol_Index).width
+                    If i_line_w >= Table_charwdth And ScanCol_Index > i_last_col_pos Then
+                        i_last_col_pos = ScanCol_Index
                         ReDim Preserve sHPosition(UBound(sHPosition) + 1)       '配列（１次）サイズ変更
-                        sHPosition(UBound(sHPosition)) = Row_Index - counter     '固定列数を差し引いてから値を格納
+                        sHPosition(UBound(sHPosition)) = ScanCol_Index - counter '固定列数を差し引いてから値を格納
                         Exit For
-                    ElseIf Row_Index = ColsArray.count - 1 Then
+                    ElseIf ScanCol_Index = ColsArray.count - 1 Then
                         bln_ScrollH = False
                     End If
-                Next Row_Index
+                Next ScanCol_Index
             Loop
 
             '縦スクロール実施
