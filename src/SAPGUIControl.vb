@@ -265,13 +265,13 @@ OutArea:
 
         ImageFileName = ""                                      'ファイルがセーブされた名前リスト初期化
 
-        Dim ColumnOrderMatrix As Object                         '現在の論理順で並べた列のIDリスト
+        Dim ColumnOrderList As Object                           '現在の論理順で並べた列のIDリスト
         Dim SaveNameCounterV As Integer                         '縦スクロールキャプチャー回数(保存されるイメージファイルの下位桁)
         Dim SaveNameCounterH As Integer                         '横スクロールキャプチャー回数(保存されるイメージファイルの上位桁)
         Dim ImagePartName As Object                             'イメージファイル名
         Dim end_ColmnName As String                             '最後の列情報の設置
         Dim first_ColmnName As String                           '最初の列情報の設置
-        Dim wday_ColmnName As String                            '現在表示されている左端の列
+        Dim left_ColmnName As String                            '現在表示されている左端の列
         Dim ScrollableRows As Integer                           '縦スクロール時の１ページに収まるローカウント（常に1を減じた数をキャプチャーする)
         Dim RowcountStack As Integer                            '縦スクロールの現在行
         Dim TotalRowCount As Integer                            '取得された全行数
@@ -279,7 +279,7 @@ OutArea:
         Dim bln_result As Boolean = True                        'メソッドのリターン値
 
         Dim Win_ID As Object                                    'キャプチャーを行なうSAPLogonWindowを指定するためのID
-        Dim col_field_Idx As String                             '列のID
+        Dim col_field_ID As String                              '列のID
         Dim TemPositionH As Object                              '横スクロールをキャプチャさせるためのポジショニング
 
         'スクロールキャプチャーをとるフォルダ名の取得
@@ -295,10 +295,10 @@ OutArea:
         Dim bln_ScrollFlg As Boolean = True                     'Do処理を行なうかの判定
 
         Try
-            ColumnOrderMatrix = Me.session.findById(GC_ID).ColumnOrder     '現在の列順序リストを取得
+            ColumnOrderList = Me.session.findById(GC_ID).ColumnOrder       '現在の列順序リストを取得
 
             'コントロールの最終列名をend_ColmnNameに格納
-            end_ColmnName = ColumnOrderMatrix(ColumnOrderMatrix.count - 1)
+            end_ColmnName = ColumnOrderList(ColumnOrderList.count - 1)
 
             '固定列数
             Dim i_fixedCols As Integer
@@ -307,9 +307,9 @@ OutArea:
             i_fixedCols = Me.session.findById(GC_ID).FrozenColumnCount
 
             '固定されていない最初の列
-            first_ColmnName = ColumnOrderMatrix(i_fixedCols)
+            first_ColmnName = ColumnOrderList(i_fixedCols)
             '現在表示されている左端の列
-            wday_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
+            left_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
 
             '縦スクロールの計算をおこなう
             RowcountStack = 0
@@ -324,31 +324,31 @@ OutArea:
                 ' The move to the last row just before this one comes first, so the move to
                 ' RowcountStack arrives from below.
                 Me.session.findById(GC_ID).setCurrentCell(RowcountStack, first_ColmnName)
-                wday_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
+                left_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
 
                 '横スクロール時の左端列の一覧
-                Dim sWdays() As Object = {wday_ColmnName}
+                Dim sLeftColmns() As Object = {left_ColmnName}
 
                 ' Walks every column in display order on the current row. Each time the leftmost
                 ' visible column changes, it re-enters from the last column and records the new
                 ' leftmost column. This gives one entry per horizontal page.
-                For Each col_field_Idx In ColumnOrderMatrix
-                    Me.session.findById(GC_ID).setCurrentCell(RowcountStack, col_field_Idx)
+                For Each col_field_ID In ColumnOrderList
+                    Me.session.findById(GC_ID).setCurrentCell(RowcountStack, col_field_ID)
 
-                    If Me.session.findById(GC_ID).FirstVisibleColumn <> wday_ColmnName Then
+                    If Me.session.findById(GC_ID).FirstVisibleColumn <> left_ColmnName Then
 
                         'カーソルを最終列に移してから再度セット
                         Me.session.findById(GC_ID).setCurrentCell(RowcountStack, end_ColmnName)
-                        Me.session.findById(GC_ID).setCurrentCell(RowcountStack, col_field_Idx)
-                        wday_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
+                        Me.session.findById(GC_ID).setCurrentCell(RowcountStack, col_field_ID)
+                        left_ColmnName = Me.session.findById(GC_ID).FirstVisibleColumn
 
-                        ReDim Preserve sWdays(UBound(sWdays) + 1)
-                        sWdays(UBound(sWdays)) = Me.session.findById(GC_ID).FirstVisibleColumn
+                        ReDim Preserve sLeftColmns(UBound(sLeftColmns) + 1)
+                        sLeftColmns(UBound(sLeftColmns)) = Me.session.findById(GC_ID).FirstVisibleColumn
                     End If
                 Next
 
                 '横スクロール実施
-                For Each TemPositionH In sWdays
+                For Each TemPositionH In sLeftColmns
                     ' Same last-row, last-column detour as in the scan, so each page shows the
                     ' leftmost column that the scan recorded.
                     Me.session.findById(GC_ID).setCurrentCell(TotalRowCount - 1, end_ColmnName)
