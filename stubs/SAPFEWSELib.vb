@@ -236,7 +236,6 @@ Namespace SAPFEWSELib
             rows = ReadRows(Block, Columns.Count)
             VerticalScrollbar = New GuiScrollbar(rows.Count - 1) With {.PageSize = PageRows}
             HorizontalScrollbar = New GuiScrollbar(Columns.Where(Function(c) Not c.Fixed).Count() - 1)
-            HorizontalScrollbar.PageSize = VisibleColumns().Where(Function(c) Not c.Fixed).Count()
         End Sub
 
         Public Sub SetFocus()
